@@ -101,13 +101,13 @@ Namespace pelrito
             Dim oSheet As ISheet = If(oWB.GetSheet(sSheet), oWB.CreateSheet(sSheet))
             Dim oHeader As IRow = If(oSheet.GetRow(0), oSheet.CreateRow(0))
             Dim oRow As IRow = oSheet.CreateRow(oSheet.LastRowNum + 1)
-            For Each sFld As String In ExtractJSONFieldNames(sLine)
-                Dim oCell As ICell = oHeader.Cells.FirstOrDefault(Function(c) c.ToString() = sFld)
+            For Each oPair As KeyValuePair(Of String, String) In ReadJSONPairs(sLine)
+                Dim oCell As ICell = oHeader.Cells.FirstOrDefault(Function(c) c.ToString() = oPair.Key)
                 If oCell Is Nothing Then
                     oCell = oHeader.CreateCell(Math.Max(CInt(oHeader.LastCellNum), 0))
-                    oCell.SetCellValue(sFld)
+                    oCell.SetCellValue(oPair.Key)
                 End If
-                oRow.CreateCell(oCell.ColumnIndex).SetCellValue(ExtractJSONfield(sFld, sLine))
+                oRow.CreateCell(oCell.ColumnIndex).SetCellValue(oPair.Value)
             Next
         End Sub
 
@@ -115,9 +115,8 @@ Namespace pelrito
         Private Sub FillPlaceholders(ByVal oSheet As ISheet, ByVal sLine As String, ByVal sJobCard As String)
             Dim oValues As New Dictionary(Of String, String)
             For Each sSource As String In {sJobCard, sLine}
-                For Each sFld As String In ExtractJSONFieldNames(sSource)
-                    Dim sValue As String = ExtractJSONfield(sFld, sSource)
-                    If sValue <> "" Or oValues.ContainsKey(sFld) = False Then oValues(sFld) = sValue
+                For Each oPair As KeyValuePair(Of String, String) In ReadJSONPairs(sSource)
+                    If oPair.Value <> "" Or oValues.ContainsKey(oPair.Key) = False Then oValues(oPair.Key) = oPair.Value
                 Next
             Next
             For Each oRow As IRow In oSheet

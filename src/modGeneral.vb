@@ -30,7 +30,7 @@ Public Module modGeneral
     ''' with a trailing comma. Strings are unescaped; other values come back as written. A blank or
     ''' unreadable line gives no pairs.
     ''' </summary>
-    Private Function ReadJSONPairs(ByVal sLine As String) As List(Of KeyValuePair(Of String, String))
+    Friend Function ReadJSONPairs(ByVal sLine As String) As List(Of KeyValuePair(Of String, String))
         Dim oPairs As New List(Of KeyValuePair(Of String, String))
         Dim sText As String = If(sLine, "").Trim()
         If sText = "" Then Return oPairs
