@@ -63,7 +63,7 @@ Public Class Form1
         lblStatus.Text = "Converting To ESB XLSX:" & sTemplateName
         pauseForSecs(2.0)
         sJFL = GetTempFolder() & "\FullDump.JFL"
-        'change extension of sJDL here for XLSX
+        'change extension of sJFL here for XLSX
         Dim sXLSTemplate As String = System.IO.Path.ChangeExtension(sJFL, ".XLSX")
         If sTemplateName <> "" Then
             'need to put the full path here
@@ -71,7 +71,7 @@ Public Class Form1
         End If
         Dim oPELRITO As New pelrito.clsJFLtoIceXLSX
 
-        Dim i As Boolean = oPELRITO.ConvertJFLtoSimpleXLS(sJFL, sXLSTemplate, sTemplateName)
+        oPELRITO.ConvertJFLtoSimpleXLS(sJFL, sXLSTemplate, sTemplateName)
 
 
         Beep()
